@@ -394,11 +394,11 @@ Class MainWindow
 
         ' The scan runs off the UI thread. The filters, menu and grid stay disabled until it ends,
         ' so no second pass can start meanwhile.
+        ' The grid lets go of the table first: WPF refuses changes to its source from another
+        ' thread, and assigning the same view again would not make it rebind to the refilled table.
+        Me.grdBY.ItemsSource = Nothing
         Await Task.Run(AddressOf Me.DoCheckBY)
 
-        ' Clear the source first, because assigning the same view again would not make the grid
-        ' rebind to the refilled table.
-        Me.grdBY.ItemsSource = Nothing
         Me.grdBY.ItemsSource = m_DataTable.DefaultView
         Me.spChecks.IsEnabled = True
         Me.grdBY.IsEnabled = True
