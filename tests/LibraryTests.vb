@@ -4,10 +4,11 @@ Imports ProfilerData
 Imports Xunit
 
 Public Class LibraryTests
-    Private Shared Async Function LoadCollection(FileName As String, Progress As List(Of Integer)) As Task(Of ProData)
+    ' Without a window's context, progress and completion reach the handlers on pool threads in any order.
+    Private Shared Async Function LoadCollection(FileName As String, Progress As Concurrent.ConcurrentQueue(Of Integer)) As Task(Of ProData)
         Dim Data As New ProData()
         Dim Done As New TaskCompletionSource(Of Boolean)
-        AddHandler Data.ProgressChanged, Sub(sender, e) Progress.Add(e.ProgressPercentage)
+        AddHandler Data.ProgressChanged, Sub(sender, e) Progress.Enqueue(e.ProgressPercentage)
         AddHandler Data.RunWorkerCompleted, Sub(sender, e) Done.SetResult(e.Error Is Nothing)
         Data.Load(FileName, "")
         Await Done.Task
@@ -31,7 +32,7 @@ Public Class LibraryTests
                  </DVD>
                  <DVD><ID>222.2</ID><Title>Second</Title><ProductionYear></ProductionYear><Actors/><Credits/></DVD>
              </Collection>.Save(FileName)
-        Dim Progress As New List(Of Integer)
+        Dim Progress As New Concurrent.ConcurrentQueue(Of Integer)
 
         Dim Data As ProData = Await LoadCollection(FileName, Progress)
 
@@ -42,7 +43,7 @@ Public Class LibraryTests
         Assert.Equal("Peter Brown", Profile.Credits.Single().FullName)
         Assert.Equal("Director", Profile.Credits.Single().CreditSubtype)
         Assert.Equal("Second", Data.TitleList(1).Title)
-        Assert.Equal(100, Progress.Last())
+        Assert.True(Threading.SpinWait.SpinUntil(Function() Progress.Contains(100), 5000))
     End Function
 
     <Fact>
@@ -50,7 +51,7 @@ Public Class LibraryTests
         Dim FileName As String = IO.Path.GetTempFileName()
         IO.File.WriteAllText(FileName, "no export")
 
-        Dim Data As ProData = Await LoadCollection(FileName, New List(Of Integer))
+        Dim Data As ProData = Await LoadCollection(FileName, New Concurrent.ConcurrentQueue(Of Integer))
 
         Assert.Empty(Data.ProfilerDictionary)
     End Function
