@@ -33,7 +33,7 @@ Class MainWindow
 
         ' Add any initialization after the InitializeComponent() call.
         m_Client = New TMDbClient(APIKey)
-        Dim config = m_Client.GetConfigAsync.Result
+        Dim config = m_Client.GetConfigAsync
     End Sub
 
     Private Sub mnuOpen_Click(sender As Object, e As RoutedEventArgs) Handles mnuOpen.Click
@@ -315,6 +315,8 @@ Class MainWindow
 
     Private Sub mnuSave_Click(sender As Object, e As RoutedEventArgs) Handles mnuSave.Click
         Try
+            ' With no list yet, the saved one stays instead of being overwritten with null.
+            If m_DataTable Is Nothing Then Return
             Dim str As String = JsonConvert.SerializeObject(m_DataTable)
             IO.File.WriteAllText(Me.m_AppDataFile, str)
             m_IsDirty = False
@@ -394,9 +396,10 @@ Class MainWindow
 
         ' The scan runs off the UI thread. The filters, menu and grid stay disabled until it ends,
         ' so no second pass can start meanwhile.
-        ' The grid lets go of the table first: WPF refuses changes to its source from another
-        ' thread, and assigning the same view again would not make it rebind to the refilled table.
+        ' The grid lets go of the table, and the scan fills a fresh copy of it: the grid's view of
+        ' the old table keeps listening to it, and WPF refuses changes to it from another thread.
         Me.grdBY.ItemsSource = Nothing
+        m_DataTable = m_DataTable.Clone()
         Await Task.Run(AddressOf Me.DoCheckBY)
 
         Me.grdBY.ItemsSource = m_DataTable.DefaultView

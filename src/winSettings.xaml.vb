@@ -13,14 +13,15 @@ Public Class winSettings
         Try
             Dim lst As New List(Of String)
             Dim ip As System.Net.IPAddress = Nothing
+            Dim port As Integer
 
             ' Both fields are checked even while disabled, so a bad entry there still blocks OK.
             If Not System.Net.IPAddress.TryParse(txtIpAddress.Text, ip) Then
                 lst.Add("Invalid IP Address")
             End If
-            If Not IsNumeric(txtPortNum.Text) Then
+            If Not Integer.TryParse(txtPortNum.Text, port) OrElse port < 1 OrElse port > IPEndPoint.MaxPort Then
 
-                lst.Add("Port number must be numeric")
+                lst.Add("Port number must be a whole number from 1 to 65535")
             End If
 
             If lst.Count = 0 Then
