@@ -54,7 +54,7 @@ Class MainWindow
 
                 m_objData = New ProData()
                 AddHandler m_objData.ProgressChanged, AddressOf objData_ProgressChanged
-                AddHandler m_objData.RunWorkerCompleted, AddressOf objData_RunWorkedCompleted
+                AddHandler m_objData.RunWorkerCompleted, AddressOf objData_RunWorkerCompleted
                 mnuShowProcessing.Header = "Loading the xml file"
                 pbarLoad.Value = 0
                 Me.m_objData.Load(clsDialog.FileName, "")
@@ -70,7 +70,7 @@ Class MainWindow
         Me.pbarLoad.Value = e.ProgressPercentage
     End Sub
 
-    Private Sub objData_RunWorkedCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
+    Private Sub objData_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         Try
             m_Dict = Me.m_objData.ProfilerDictionary
             m_List = Me.m_objData.TitleList
@@ -304,8 +304,8 @@ Class MainWindow
                     Dim ActorName As String = drv.Row("Name")
                     ' The post is looked up again by name in the birth-year list, not read from
                     ' the hidden Post column.
-                    Dim action As clsByEntry = m_BY.GetBirthYears(ActorName)
-                    Process.Start(action.URL(action.URL.Count - 1))
+                    Dim ByEntry As clsByEntry = m_BY.GetBirthYears(ActorName)
+                    Process.Start(ByEntry.URL(ByEntry.URL.Count - 1))
                 End If
             End If
         Catch ex As Exception
@@ -423,25 +423,25 @@ Class MainWindow
                     ' Only people whose birth year is still 0 are checked against the published
                     ' list.
                     If Actor.BirthYear = 0 Then
-                        Dim action As clsByEntry = m_BY.GetBirthYears(Actor.FullName)
-                        If action IsNot Nothing Then
+                        Dim ByEntry As clsByEntry = m_BY.GetBirthYears(Actor.FullName)
+                        If ByEntry IsNot Nothing Then
                             Dim Status As String = String.Empty
                             Dim BirthYears As New List(Of String)
-                            For Each BY As String In action.BirthYears
+                            For Each BY As String In ByEntry.BirthYears
                                 BirthYears.Add(BY)
                             Next
                             ' A "????" among the years gives "May need", which shows unless the
                             ' filter is Needed. With {"1950","????"} the row reads "May need
                             ' birthyear (1950,????)".
-                            If HasUnknownBY(action.BirthYears) AndAlso m_SelectionStatus <> eStatus.Needed Then Status = String.Format("May need birthyear ({0})", String.Join(",", BirthYears.ToArray))
+                            If HasUnknownBY(ByEntry.BirthYears) AndAlso m_SelectionStatus <> eStatus.Needed Then Status = String.Format("May need birthyear ({0})", String.Join(",", BirthYears.ToArray))
                             ' This is the exact opposite of the test above, so at most one status
                             ' is set. With no "????" at all, e.g. {"1950","1962"}, the row reads
                             ' "NEEDS birthyear (1950,1962)" unless the filter is May need.
-                            If Not HasUnknownBY(action.BirthYears) AndAlso m_SelectionStatus <> eStatus.Maybe Then Status = String.Format("NEEDS birthyear ({0})", String.Join(",", BirthYears.ToArray))
+                            If Not HasUnknownBY(ByEntry.BirthYears) AndAlso m_SelectionStatus <> eStatus.Maybe Then Status = String.Format("NEEDS birthyear ({0})", String.Join(",", BirthYears.ToArray))
 
                             ' An empty status means the current filter rejected this entry, so no
                             ' row is added.
-                            If Status <> String.Empty Then AddToTable(Profile, action, Status, "Cast")
+                            If Status <> String.Empty Then AddToTable(Profile, ByEntry, Status, "Cast")
                         End If
                     End If
                 Next
@@ -450,17 +450,17 @@ Class MainWindow
                     Dim Credit As clsCredit = Profile.Credits(CX)
 
                     If Credit.BirthYear = 0 Then
-                        Dim actionx As clsByEntry = m_BY.GetBirthYears(Credit.FullName)
-                        If actionx IsNot Nothing Then
+                        Dim ByEntry As clsByEntry = m_BY.GetBirthYears(Credit.FullName)
+                        If ByEntry IsNot Nothing Then
                             Dim Status As String = String.Empty
                             Dim BirthYears As New List(Of String)
-                            For Each BY As String In actionx.BirthYears
+                            For Each BY As String In ByEntry.BirthYears
                                 BirthYears.Add(BY)
                             Next
-                            If HasUnknownBY(actionx.BirthYears) AndAlso m_SelectionStatus <> eStatus.Needed Then Status = String.Format("May need birthyear ({0})", String.Join(",", BirthYears.ToArray))
-                            If Not HasUnknownBY(actionx.BirthYears) AndAlso m_SelectionStatus <> eStatus.Maybe Then Status = String.Format("NEEDS birthyear ({0})", String.Join(",", BirthYears.ToArray))
+                            If HasUnknownBY(ByEntry.BirthYears) AndAlso m_SelectionStatus <> eStatus.Needed Then Status = String.Format("May need birthyear ({0})", String.Join(",", BirthYears.ToArray))
+                            If Not HasUnknownBY(ByEntry.BirthYears) AndAlso m_SelectionStatus <> eStatus.Maybe Then Status = String.Format("NEEDS birthyear ({0})", String.Join(",", BirthYears.ToArray))
 
-                            If Status <> String.Empty Then AddToTable(Profile, actionx, Status, Credit.CreditSubtype)
+                            If Status <> String.Empty Then AddToTable(Profile, ByEntry, Status, Credit.CreditSubtype)
                         End If
                     End If
                 Next

@@ -73,7 +73,7 @@ Public Class winSettings
         End Try
     End Sub
 
-    Private Sub winJolieSettings_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+    Private Sub winSettings_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         Try
             ' Setting IsChecked here raises chkUseJolie_Checked, so loading can ping the service,
             ' enable the fields, or show the failure message and clear the box.
