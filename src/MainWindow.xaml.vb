@@ -33,7 +33,7 @@ Class MainWindow
 
         ' Add any initialization after the InitializeComponent() call.
         m_Client = New TMDbClient(APIKey)
-        Dim config = m_Client.GetConfigAsync
+        m_Client.GetConfigAsync()
     End Sub
 
     Private Sub mnuOpen_Click(sender As Object, e As RoutedEventArgs) Handles mnuOpen.Click
@@ -49,7 +49,6 @@ Class MainWindow
                 ' filters and grid come back after the check.
                 spChecks.IsEnabled = False
                 mnuMain.IsEnabled = False
-                Me.grdBY.IsEnabled = False
                 Me.grdBY.IsEnabled = False
 
                 m_objData = New ProData()
@@ -426,18 +425,14 @@ Class MainWindow
                         Dim ByEntry As clsByEntry = m_BY.GetBirthYears(Actor.FullName)
                         If ByEntry IsNot Nothing Then
                             Dim Status As String = String.Empty
-                            Dim BirthYears As New List(Of String)
-                            For Each BY As String In ByEntry.BirthYears
-                                BirthYears.Add(BY)
-                            Next
                             ' A "????" among the years gives "May need", which shows unless the
                             ' filter is Needed. With {"1950","????"} the row reads "May need
                             ' birthyear (1950,????)".
-                            If HasUnknownBY(ByEntry.BirthYears) AndAlso m_SelectionStatus <> eStatus.Needed Then Status = String.Format("May need birthyear ({0})", String.Join(",", BirthYears.ToArray))
+                            If HasUnknownBY(ByEntry.BirthYears) AndAlso m_SelectionStatus <> eStatus.Needed Then Status = String.Format("May need birthyear ({0})", String.Join(",", ByEntry.BirthYears))
                             ' This is the exact opposite of the test above, so at most one status
                             ' is set. With no "????" at all, e.g. {"1950","1962"}, the row reads
                             ' "NEEDS birthyear (1950,1962)" unless the filter is May need.
-                            If Not HasUnknownBY(ByEntry.BirthYears) AndAlso m_SelectionStatus <> eStatus.Maybe Then Status = String.Format("NEEDS birthyear ({0})", String.Join(",", BirthYears.ToArray))
+                            If Not HasUnknownBY(ByEntry.BirthYears) AndAlso m_SelectionStatus <> eStatus.Maybe Then Status = String.Format("NEEDS birthyear ({0})", String.Join(",", ByEntry.BirthYears))
 
                             ' An empty status means the current filter rejected this entry, so no
                             ' row is added.
@@ -453,12 +448,8 @@ Class MainWindow
                         Dim ByEntry As clsByEntry = m_BY.GetBirthYears(Credit.FullName)
                         If ByEntry IsNot Nothing Then
                             Dim Status As String = String.Empty
-                            Dim BirthYears As New List(Of String)
-                            For Each BY As String In ByEntry.BirthYears
-                                BirthYears.Add(BY)
-                            Next
-                            If HasUnknownBY(ByEntry.BirthYears) AndAlso m_SelectionStatus <> eStatus.Needed Then Status = String.Format("May need birthyear ({0})", String.Join(",", BirthYears.ToArray))
-                            If Not HasUnknownBY(ByEntry.BirthYears) AndAlso m_SelectionStatus <> eStatus.Maybe Then Status = String.Format("NEEDS birthyear ({0})", String.Join(",", BirthYears.ToArray))
+                            If HasUnknownBY(ByEntry.BirthYears) AndAlso m_SelectionStatus <> eStatus.Needed Then Status = String.Format("May need birthyear ({0})", String.Join(",", ByEntry.BirthYears))
+                            If Not HasUnknownBY(ByEntry.BirthYears) AndAlso m_SelectionStatus <> eStatus.Maybe Then Status = String.Format("NEEDS birthyear ({0})", String.Join(",", ByEntry.BirthYears))
 
                             If Status <> String.Empty Then AddToTable(Profile, ByEntry, Status, Credit.CreditSubtype)
                         End If

@@ -21,19 +21,19 @@ Public Class winSettings
             End If
             If Not Integer.TryParse(txtPortNum.Text, port) OrElse port < 1 OrElse port > IPEndPoint.MaxPort Then
 
-                lst.Add("Port number must be a whole number from 1 to 65535")
+                lst.Add($"Port number must be a whole number from 1 to {IPEndPoint.MaxPort}")
             End If
 
             If lst.Count = 0 Then
                 clsSettings.IpAddress = txtIpAddress.Text
-                clsSettings.PortNum = CInt(txtPortNum.Text)
+                clsSettings.PortNum = port
                 clsSettings.UseHttpJolie = CBool(chkUseJolie.IsChecked)
                 clsSettings.UseLocalIP = CBool(chkUseLocalIP.IsChecked)
                 clsSettings.GoToPerson = CBool(chkGoToPerson.IsChecked)
                 ' Setting DialogResult closes the window shown with ShowDialog.
                 Me.DialogResult = True
             Else
-                MessageBox.Show($"Error: {String.Join(", ", lst.ToArray)}")
+                MessageBox.Show($"Error: {String.Join(", ", lst)}")
             End If
         Catch ex As Exception
             clsError.ShowError(ex)
